@@ -286,7 +286,7 @@ Module Imaging
         If Not IO.File.Exists(ImageFile) Then
             URL = LastURL & URL.Substring(URL.IndexOf(":") + 1)
             Status("  Downloading: " & System.IO.Path.GetFileNameWithoutExtension(ImageFile), True)
-            es(1, Logging.cProtocol.eLogType.INFO, "", "   " & URL)
+            WriteLog(1, Logging.cProtocol.eLogType.INFO, "", "   " & URL)
             ' Downloaded ends up True when the transfer failed or the file is not a readable
             ' image, so True here means a retry is needed.
             Dim Downloaded As Boolean = Download(URL, ImageFile) = False
@@ -298,12 +298,12 @@ Module Imaging
                     Case "http:"
                         LastURL = "https:"
                         URL = URL.Replace("http:", "https:")
-                        es(1, Logging.cProtocol.eLogType.INFO, "", "   " & URL)
+                        WriteLog(1, Logging.cProtocol.eLogType.INFO, "", "   " & URL)
                         Status("    Try again with https", True)
                     Case "https:"
                         LastURL = "http:"
                         URL = URL.Replace("https:", "http:")
-                        es(1, Logging.cProtocol.eLogType.INFO, "", "   " & URL)
+                        WriteLog(1, Logging.cProtocol.eLogType.INFO, "", "   " & URL)
                         Status("    Try again with http", True)
                 End Select
 
@@ -363,7 +363,7 @@ Module Imaging
         Dim img As Bitmap = Nothing
         Try
             ' read image, dispose leads to file not found??!
-            img = DirectCast(GetImageFromFile(ImageFile), Bitmap)
+            img = DirectCast(LoadImage(ImageFile), Bitmap)
         Catch ex As Exception
             Status("Image incorrect - " & ex.Message, True)
         Finally
@@ -403,7 +403,7 @@ Module Imaging
         g.InterpolationMode = InterpolationMode.HighQualityBicubic
         g.DrawImage(oBitmap, New Rectangle(0, 0, CInt(oBitmap.Width / iDivisionFactor), CInt(oBitmap.Height / iDivisionFactor)), 0, 0, oBitmap.Width, oBitmap.Height, GraphicsUnit.Pixel)
 
-        es(1, Logging.cProtocol.eLogType.INFO, "", "   Resize image from " & oBitmap.Size.ToString & " to " & resizedBitmap.Size.ToString)
+        WriteLog(1, Logging.cProtocol.eLogType.INFO, "", "   Resize image from " & oBitmap.Size.ToString & " to " & resizedBitmap.Size.ToString)
 
         'return
         g.Dispose()

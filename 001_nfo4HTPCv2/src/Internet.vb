@@ -26,7 +26,7 @@ Module Internet
             proc.StartInfo.Arguments = "--timeout=" & mSettings.Setting.Image.Timeout & " -q """ & URL.Replace("""", "%22") & """ -O """ & Filename & """"
             proc.StartInfo.CreateNoWindow = True
             proc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-            es(1, Logging.cProtocol.eLogType.INFO, "", "   Download with wget. Arguments: " & proc.StartInfo.Arguments)
+            WriteLog(1, Logging.cProtocol.eLogType.INFO, "", "   Download with wget. Arguments: " & proc.StartInfo.Arguments)
             proc.Start()
             proc.WaitForExit()
             ' File existence alone counts as success.

@@ -55,7 +55,7 @@ Module Logging
 
     Public Sub WriteLog(ID As Integer, Type As cProtocol.eLogType, Modul As String, Text As String)
 
-        If Modul = "" Then Modul = _State.Typ & " - " & _State.ToDo
+        If Modul = "" Then Modul = Stat.Typ & " - " & Stat.ToDo
 
         WriteLog(New cProtocol With {.ID = ID.ToString,
                                .Type = Type,
@@ -119,7 +119,7 @@ Module Logging
                      & "TargetSite: " & ex.TargetSite.ToString & Chr(13) & Chr(10) _
                      & "Message:    " & ex.Message & Chr(13) & Chr(10) _
                      & "StackTrace: " & Chr(13) & Chr(10) _
-                     & ex.StackTrace.Substring(0, ex.StackTrace.IndexOf("in C:\")) & " " & ex.StackTrace.Substring(ex.StackTrace.LastIndexOf("nfo4HTPC v2") + 12) & Chr(13) & Chr(10) _
+                     & If(ex.StackTrace.Contains("in C:\"), ex.StackTrace.Substring(0, ex.StackTrace.IndexOf("in C:\")) & " " & ex.StackTrace.Substring(ex.StackTrace.LastIndexOf("nfo4HTPC v2") + 12), ex.StackTrace) & Chr(13) & Chr(10) _
                      & "ErrorLine:  " & sf.GetFileLineNumber.ToString & ":" & sf.GetFileColumnNumber.ToString & Chr(13) & Chr(10) _
                      & StrDup(80, "-") & Chr(13) & Chr(10) & Chr(13) & Chr(10)
 

@@ -204,7 +204,7 @@ Module Main
     Public Sub Status(Optional NewLine As Boolean = True)
 
         Dim TextOutput As String = ""
-        Console.OutputEncoding = System.Text.Encoding.UTF8
+        Console.OutputEncoding = New System.Text.UTF8Encoding(False)
 
         'For show in ToolBox
         Dim Toolbox = CBool(Arguments.ToolBox)

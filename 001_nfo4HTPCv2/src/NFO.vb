@@ -38,7 +38,7 @@ Module NFO
 			Dim declaration = xmlDoc.CreateXmlDeclaration("1.0", "UTF-8", "yes")
 			If IsNothing(DateCreated) Then DateCreated = Now
 			If Not IsDate(DateCreated) Then DateCreated = Now
-			Dim comment As Xml.XmlComment
+			Dim comment As XmlComment
 			Try
 				comment = xmlDoc.CreateComment(String.Format("created on {0} - {1} v{2}", CType(DateCreated, Date).ToString("yyyy-MM-dd HH:mm:ss"), My.Application.Info.Title, GetVersion(True)))
 			Catch ex As Exception
@@ -64,7 +64,7 @@ Module NFO
 				AddElement(xmlDoc, "Aired", Video.Aired)
 				' Overwrites the caller's Studio with the joined companies, which are split back
 				' into separate Studio elements further down.
-				Video.Studio = Join(Video.ProductionCompanies, "|")
+				Video.Studio = Join(Video.ProductionCompanies.ToArray, "|")
 			Case ENFO_Type.tvshow
 				AddElement(xmlDoc, "Title", Video.Name & " " & Video.ExtraInfo)
 				AddElement(xmlDoc, "SortTitle", Video.Name)

@@ -35,6 +35,7 @@ Public Class Settings
     Public Property IdentifyLanguage As New cEinstellungen_Language
     Public Property Filenaming As New cFilenaming
     Public Property Rename As New cEinstellungen_Rename
+    Public Property Server As New cEinstellungen_Server
     Public Class cEinstellungen_Movie
         Public Sub New()
         End Sub
@@ -192,5 +193,57 @@ Public Class Settings
         Public Property TvShow As String = "{Showtitle} - S{Season}E{Episode} - {Title}"
         Public Property TvShowEpisodeChar As String = "E"
         Public Property RenameFiles As Boolean = True
+    End Class
+    ''' <summary>
+    ''' Base address of each web service the grabbers call.
+    ''' </summary>
+    Public Class cEinstellungen_Server
+        Public Sub New()
+        End Sub
+        Public Property TMDB_API As String = "https://api.themoviedb.org"
+        Public Property TMDB_Images As String = "https://image.tmdb.org/t/p/original"
+        Public Property Fanart As String = "https://webservice.fanart.tv/v3"
+        Public Property ChapterDB As String = "http://chapterdb.org"
+        Public Property IMDB As String = "https://www.imdb.com"
+    End Class
+    ''' <summary>
+    ''' File names of the nfo and images. {movie}, {set}, {episode} and {season} are filled in
+    ''' when saving; several names may be split by '|'.
+    ''' </summary>
+    Public Class cFilenaming
+        Public Sub New()
+        End Sub
+        Public Property Movie As New cMovie
+        Public Property TVShow As New cTVShow
+        Public Property Music As New cMusic
+        Public Class cMovie
+            Public Property File_NFO As String = "{movie}.nfo"
+            Public Property Image_Poster As String = "{movie}-poster.jpg"
+            Public Property Image_Fanart As String = "{movie}-fanart.jpg"
+            Public Property Image_Banner As String = "{movie}-banner.jpg"
+            Public Property Image_Thumb As String = "{movie}-landscape.jpg"
+            Public Property Image_ClearLogo As String = "{movie}-clearlogo.png"
+            Public Property Image_ClearArt As String = "{movie}-clearart.png"
+            Public Property Image_Disc As String = "{movie}-disc.png"
+            Public Property Image_MovieSetPoster As String = "{set}-poster.jpg"
+            Public Property Image_MovieSetFanart As String = "{set}-fanart.jpg"
+            Public Property Image_MovieSetBanner As String = "{set}-banner.jpg"
+            Public Property Image_MovieSetThumb As String = "{set}-landscape.jpg"
+            Public Property Image_MovieSetClearLogo As String = "{set}-clearlogo.png"
+            Public Property Image_MovieSetClearArt As String = "{set}-clearart.png"
+        End Class
+        Public Class cTVShow
+            Public Property Image_Poster As String = "poster.jpg"
+            Public Property Image_Fanart As String = "fanart.jpg"
+            Public Property Image_Banner As String = "banner.jpg"
+            Public Property Image_Episode As String = "{episode}-thumb.jpg"
+            Public Property Image_ClearLogo As String = "clearlogo.png"
+            Public Property Image_ClearArt As String = "clearart.png"
+            Public Property Image_Season_Poster As String = "season{season}-poster.jpg"
+            Public Property Image_Season_Banner As String = "season{season}-banner.jpg"
+        End Class
+        Public Class cMusic
+            Public Property Image_ArtistThumb As String = "folder.jpg"
+        End Class
     End Class
 End Class

@@ -10,6 +10,7 @@ Public Property Extras As String = ""
 Public Property Year As Integer = 0
 End Class
 
+Namespace Grabbing
 Public Class UniqueID
 ''' <summary>
 ''' ID stays Nothing until set, while Provider starts empty.
@@ -17,6 +18,15 @@ Public Class UniqueID
 Public Property ID As String
 Public Property Provider As String = ""
 End Class
+End Namespace
+
+Public Enum EData_Provider
+    NONE
+    TMDB
+    TVDB
+    IMDB
+    CHAPTERDB
+End Enum
 
 Public Class Result_SearchVideo
 Public Property Name As String = ""
@@ -168,6 +178,13 @@ End Class
 Public Class CVideo_Credits_Cast
     Public Property Name As String
     Public Property Character As String
+    Public Property Thumb As String
+End Class
+
+<Serializable>
+Public Class CVideo_Credits_Crew
+    Public Property Name As String
+    Public Property Job As String
     Public Property Thumb As String
 End Class
 #End Region

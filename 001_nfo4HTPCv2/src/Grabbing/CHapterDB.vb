@@ -7,7 +7,7 @@ Class ChapterDB
     Public Function GrabChapters(ByVal searchString As String) As List(Of ChapterSet)
         Dim returnVar = New List(Of ChapterSet)
 
-        Dim url = String.Format("{0}/chapters/search?title={1}&chapterCount=0", "http://chapterdb.org", HttpUtility.UrlEncode(searchString))
+        Dim url = String.Format("{0}/chapters/search?title={1}&chapterCount=0", Setting.Server.ChapterDB, HttpUtility.UrlEncode(searchString))
 
         Dim xmlAsString = GetXml(url)
 

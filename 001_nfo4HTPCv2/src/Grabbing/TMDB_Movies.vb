@@ -10,10 +10,10 @@ Imports MediaCollector
 Namespace Grabbing
 Public Class TMDB_Movies
     Private Client As TMDbClient
-    Private ImageURL As String = "https://image.tmdb.org/t/p/original"
+    Private ImageURL As String = Setting.Server.TMDB_Images
 
     Public Sub New(Language As String, Optional Country As String = "US")
-        Client = New TMDbClient("YOUR_TMDB_API_KEY", True) With {.DefaultLanguage = Language, .DefaultImageLanguage = Language, .DefaultCountry = Country}
+        Client = New TMDbClient("YOUR_TMDB_API_KEY", New Uri(Setting.Server.TMDB_API).Scheme = "https", New Uri(Setting.Server.TMDB_API).Authority) With {.DefaultLanguage = Language, .DefaultImageLanguage = Language, .DefaultCountry = Country}
     End Sub
 
     Public Function SearchMovie(Name As String, Language As String, Optional Year As Integer = 0) As List(Of Result_SearchVideo)
@@ -144,6 +144,11 @@ Public Class TMDB_Movies
         Return FinalVar
     End Function
 
+    Private Function SetImage_TMDB(Path As String) As String
+        If Path = "" Then Return ""
+        Return ImageURL & Path
+    End Function
+
     Private Function GetCast(Credits As Credits) As List(Of CVideo_Credits_Cast)
         ' Missing credits yield Nothing rather than an empty list.
         If IsNothing(Credits) Then Return Nothing
@@ -179,7 +184,7 @@ Public Class TMDB_Movies
             Select Case trailer.Site.ToUpper
                 Case "YOUTUBE" : ModifiedTrailers.Add(New CVideo.CTrailer With {.URL = "https://www.youtube.com/watch?v=" & trailer.Key, .Name = trailer.Name})
                 Case "VIMEO" : ModifiedTrailers.Add(New CVideo.CTrailer With {.URL = "https://vimeo.com/" & trailer.Key, .Name = trailer.Name})
-                Case Else : Logging.es(99, Logging.cProtocol.eLogType.WARN, "GetTrailer", "Unknown trailer site: " & trailer.Site)
+                Case Else : Logging.WriteLog(99, Logging.cProtocol.eLogType.WARN, "GetTrailer", "Unknown trailer site: " & trailer.Site)
             End Select
         Next
         Return ModifiedTrailers

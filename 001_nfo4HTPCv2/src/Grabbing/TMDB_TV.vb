@@ -7,10 +7,10 @@ Namespace Grabbing
 ''' </summary>
 Public Class TMDB_TVShow
     Private Client As TMDbClient
-	Private ImageURL As String = "https://image.tmdb.org/t/p/original"
+	Private ImageURL As String = Setting.Server.TMDB_Images
 
 	Public Sub New(ByVal Language As String, Optional ByVal Country As String = "US")
-		Client = New TMDbClient("YOUR_TMDB_API_KEY", True) With {.DefaultLanguage = Language, .DefaultImageLanguage = Language, .DefaultCountry = Country}
+		Client = New TMDbClient("YOUR_TMDB_API_KEY", New Uri(Setting.Server.TMDB_API).Scheme = "https", New Uri(Setting.Server.TMDB_API).Authority) With {.DefaultLanguage = Language, .DefaultImageLanguage = Language, .DefaultCountry = Country}
 	End Sub
 
 	Public Function SearchTVShow(ByVal Name As String, Language As String, Optional ByVal Year As Integer = 0) As List(Of Result_SearchVideo)

@@ -21,7 +21,7 @@ Public Class TVDB_TVShow
     ''' </summary>
     Private ReadOnly Client As TvDbClient
     Private ReadOnly ApiKey As String = "YOUR_TVDB_API_KEY"
-    Private ReadOnly ImageURL As String = "https://image.tmdb.org/t/p/original"
+    Private ReadOnly ImageURL As String = Setting.Server.TMDB_Images
 
     Public Sub New()
         Client = New TvDbClient()
@@ -201,7 +201,7 @@ Public Class TVDB_TVShow
         Try
             Series = Client.SeriesExtended(ID).GetAwaiter().GetResult().Data
         Catch ex As Exception
-            Logging.Errorlogging(10, Logging.cProtocol.eLogType.ERROR, "TVDB.Get_TVShow", "ID: " & ID.ToString & " // " & ex.Message)
+            Logging.WriteLog(10, Logging.cProtocol.eLogType.ERROR, "TVDB.Get_TVShow", "ID: " & ID.ToString & " // " & ex.Message)
             Return Nothing
         End Try
 
@@ -238,7 +238,7 @@ Public Class TVDB_TVShow
 
         ' A name containing "episode" in any case is logged with the whole record as a warning.
         If Episode.Name IsNot Nothing AndAlso Episode.Name.ToLower.Contains("episode") Then
-            Logging.Errorlogging(10, Logging.cProtocol.eLogType.WARN, "TVDB.Get_Episode", "Found Name: Episode " & JsonConvert.SerializeObject(Episode))
+            Logging.WriteLog(10, Logging.cProtocol.eLogType.WARN, "TVDB.Get_Episode", "Found Name: Episode " & JsonConvert.SerializeObject(Episode))
         End If
 
         Return General.SetValues(Episode)
