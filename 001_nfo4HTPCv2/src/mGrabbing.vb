@@ -468,8 +468,8 @@ Module mGrabbing
         If TVShowFiles.TVShow_Folder.Count = 0 Then Return
 
         'exclude FolderSeason
-        TVShowFiles.TVShow_Folder = TVShowFiles.TVShow_Folder.ToArray.Where(Function(Dir) Not IgnoreFolder(Dir)).Where(Function(Dir) Not Dir.ToLower.Contains("\" & mSettings.Setting.TVShow.FolderSeason.ToLower & " ")).ToList
-        If TVShowFiles.TVShow_Folder.Count = 0 AndAlso Not Folder.ToLower.Contains("\" & mSettings.Setting.TVShow.FolderSeason.ToLower & " ") Then TVShowFiles.TVShow_Folder.Add(Folder)
+        TVShowFiles.TVShow_Folder = TVShowFiles.TVShow_Folder.ToArray.Where(Function(Dir) Not IgnoreFolder(Dir)).Where(Function(Dir) Not Dir.ToLower.Contains(IO.Path.DirectorySeparatorChar & mSettings.Setting.TVShow.FolderSeason.ToLower & " ")).ToList
+        If TVShowFiles.TVShow_Folder.Count = 0 AndAlso Not Folder.ToLower.Contains(IO.Path.DirectorySeparatorChar & mSettings.Setting.TVShow.FolderSeason.ToLower & " ") Then TVShowFiles.TVShow_Folder.Add(Folder)
 
         Dim iTv As Integer = TVShowFiles.TVShow_Folder.Count
 
@@ -541,7 +541,7 @@ Module mGrabbing
             ' Placeholders are skipped, and Exit For at the end means only the first real result
             ' is processed.
             For Each TVShow As Result_SearchVideo In TVShows.FindAll(Function(a) a.ID <> "0")
-                Dim StaffelnFromDB As List(Of String) = TVShowFiles.TVShow_Files.FindAll(Function(a) a.ToLower.StartsWith(TVShowFiles.Folder.ToLower & "\"))
+                Dim StaffelnFromDB As List(Of String) = TVShowFiles.TVShow_Files.FindAll(Function(a) a.ToLower.StartsWith(TVShowFiles.Folder.ToLower & IO.Path.DirectorySeparatorChar))
 
                 ' Only seasons that still have files without an nfo are requested.
                 Dim dbTV = GetTVShow(TVShow, TVShowFiles.Language, GetSeasonsFromFiles(StaffelnFromDB))
@@ -1067,7 +1067,7 @@ skip:
         returnValue = (Folder.Split(System.IO.Path.DirectorySeparatorChar)).Any(Function(a) a.StartsWith("."))
 
         If Not returnValue Then
-            returnValue = mSettings.Setting.FolderIgnore.Any(Function(a) Folder.ToLower.Contains("\" & a.ToLower))
+            returnValue = mSettings.Setting.FolderIgnore.Any(Function(a) Folder.ToLower.Contains(IO.Path.DirectorySeparatorChar & a.ToLower))
         End If
 
         Return returnValue

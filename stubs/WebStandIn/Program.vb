@@ -231,7 +231,14 @@ Module Program
             End Using
             Using ms As New IO.MemoryStream
                 Bmp.Save(ms, If(Path.ToLower.EndsWith(".png"), ImageFormat.Png, ImageFormat.Jpeg))
-                Return ms.ToArray
+                Dim Bytes = ms.ToArray
+                ' libgdiplus writes no density into the JFIF header; image hosts deliver 72 dpi.
+                If Encoding.ASCII.GetString(Bytes, 6, 4) = "JFIF" Then
+                    Bytes(13) = 1
+                    Bytes(15) = 72
+                    Bytes(17) = 72
+                End If
+                Return Bytes
             End Using
         End Using
     End Function
