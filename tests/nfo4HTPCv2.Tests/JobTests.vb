@@ -38,9 +38,7 @@ Public Class JobTests
         AddMedia(Folder, "Aliens tmdb-679.mkv")
         AddMedia(Folder, "Dune tt15239678.mkv")
         Dim WorkFolder = NewFolder()
-        Dim YtDlp = Path.Combine(WorkFolder, "yt-dlp.exe")
-        File.Copy(Directory.GetFiles(Path.Combine(Root, "stubs", "YtDlp", "bin"), "yt-dlp.exe", SearchOption.AllDirectories).First, YtDlp)
-        Process.Start("chmod", "+x """ & YtDlp & """").WaitForExit()
+        AddYtDlp(WorkFolder)
         Dim Settings = StandInSettings("de")
         Settings.Image.Resize = True
         Settings.Image.SetOverlay = True
@@ -145,9 +143,7 @@ Public Class JobTests
     <Fact>
     Public Sub YtDlp_update_check_at_start()
         Dim Folder = NewFolder()
-        Dim YtDlp = Path.Combine(Folder, "yt-dlp.exe")
-        File.Copy(Directory.GetFiles(Path.Combine(Root, "stubs", "YtDlp", "bin"), "yt-dlp.exe", SearchOption.AllDirectories).First, YtDlp)
-        Process.Start("chmod", "+x """ & YtDlp & """").WaitForExit()
+        AddYtDlp(Folder)
         Dim Settings = StandInSettings("en")
         Settings.Movies.Trailer_Download = True
 

@@ -6,8 +6,10 @@ Imports System.Xml
 <Collection("program")>
 Public Class RuleTests
 
-    Public Sub New()
+    Public Sub New(Server As StandIn)
         mSettings.Setting = New Settings
+        ' As GetCli leaves it when the option is missing.
+        Main.Arguments.ToolBox = "False"
     End Sub
 
     <Fact>
@@ -24,6 +26,16 @@ Public Class RuleTests
         Dim Trailing = mGrabbing.SplitMovieName("Blade Runner 1982.mkv")
         Assert.Equal("Blade Runner", Trailing.Name)
         Assert.Equal(1982, Trailing.Year)
+    End Sub
+
+    <Fact>
+    Public Sub Movie_search_ranks_by_similarity_and_takes_ids_from_the_name()
+        mSettings.Setting = StandInSettings("en")
+
+        Assert.Equal({"348", "679"}, mGrabbing.GetMovies("Alien", "en").Select(Function(a) a.ID))
+        Assert.Equal("679", mGrabbing.GetMovies("Aliens tmdb-679", "en").Single.ID)
+        Assert.Equal("tt0078748", mGrabbing.GetMovies("Alien tt0078748", "en").Single.ID)
+        Assert.Null(mGrabbing.GetMovies("Nothing Like This", "en"))
     End Sub
 
     <Fact>

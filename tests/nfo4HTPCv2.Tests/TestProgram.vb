@@ -72,6 +72,15 @@ Public Module TestProgram
     End Function
 
     ''' <summary>
+    ''' Puts the yt-dlp stand-in, executable, into the working folder.
+    ''' </summary>
+    Public Sub AddYtDlp(Folder As String)
+        Dim YtDlp = Path.Combine(Folder, "yt-dlp.exe")
+        File.Copy(Directory.GetFiles(Path.Combine(Root, "stubs", "YtDlp", "bin"), "yt-dlp.exe", SearchOption.AllDirectories).First, YtDlp)
+        Process.Start("chmod", "+x """ & YtDlp & """").WaitForExit()
+    End Sub
+
+    ''' <summary>
     ''' Settings that point every web service at the stand-in.
     ''' </summary>
     Public Function StandInSettings(Language As String) As Settings
