@@ -56,8 +56,10 @@ Module mGrabbing
         iMovieFiles = mSettings.Setting.FileExtensions.SelectMany(Function(f) IO.Directory.EnumerateFiles(Folder, f, IO.SearchOption.AllDirectories)).OrderBy(Function(f) f).ToList
 
         Main.Status(String.Format("{0} file(s) found", iMovieFiles.Count), True)
+        Main.Stat.OnePercent = 100 / iMovieFiles.Count
 
         For Each sMoviefile As String In iMovieFiles
+            Main.Stat.Percent += Main.Stat.OnePercent
             If Not DiscSpace_OK(sMoviefile) Then Continue For
 
             Dim SplittedMovie = SplitMovieName(sMoviefile)
@@ -611,10 +613,8 @@ skip:
         Return result.Distinct.ToList
     End Function
     ''' <summary>
-    ''' Fallback for names without SxxEyy: the last space-separated token, if numeric, is turned
-    ''' into one. A trailing "12" becomes S1E2 and "105" becomes S10E5. Four or more digits are not
-    ''' split and do not match. The token must be purely numeric, so a trailing extension stops the
-    ''' fallback.
+    ''' Fallback for names without SxxEyy: the last space-separated token of the file name, if
+    ''' numeric, is turned into one as in GetSeason: "105" becomes S1E05 and "1205" becomes S12E05.
     ''' </summary>
     Private Function GetSE(ByVal Name As String, ByRef SeasonNr As String, ByRef EpisodeNr As String) As Boolean
 
@@ -625,16 +625,16 @@ skip:
         End If
 
         If Not m.Success Then
-            Name = RemoveFileIgnoreStrings(Name)
+            Name = RemoveFileIgnoreStrings(IO.Path.GetFileNameWithoutExtension(Name))
             Name = Name.Replace("-", " ").Replace("_", " ").Trim
             Name = Name.Substring(Name.LastIndexOf(" ") + 1)
 
             If IsNumeric(Name) Then
                 Name = "S" & Name
                 Select Case Name.Length
-                    Case 3
-                        Name = Name.Insert(2, "E")
                     Case 4
+                        Name = Name.Insert(2, "E")
+                    Case 5
                         Name = Name.Insert(3, "E")
                 End Select
             End If

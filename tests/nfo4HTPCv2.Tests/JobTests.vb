@@ -1,4 +1,5 @@
 Imports System.Drawing
+Imports System.Text.RegularExpressions
 Imports System.Xml
 Imports Newtonsoft.Json.Linq
 
@@ -74,9 +75,11 @@ Public Class JobTests
         AddMedia(Folder, Path.Combine("Breaking Bad [US]", "Breaking.Bad.S01E01E02.mkv"))
         AddMedia(Folder, Path.Combine("Breaking Bad [US]", "Breaking Bad 103.mkv"))
         AddMedia(Folder, Path.Combine("Breaking Bad [US]", "Breaking Bad S02E09.mkv"))
-        AddMedia(Folder, Path.Combine("Strombi", "Strombi S01E01.mkv"))
+        ' Numbered files whose season no other file names: 3 digits read as 1+2, 4 as 2+2.
+        AddMedia(Folder, Path.Combine("Strombi", "Strombi 102.mkv"))
         File.WriteAllText(Path.Combine(Folder, "Strombi", "TVDB-79574.txt"), "")
-        AddMedia(Folder, Path.Combine("Dark", "Dark S01E02.mkv"))
+        AddMedia(Folder, Path.Combine("Dark", "Dark 0102.mkv"))
+        AddMedia(Folder, Path.Combine("Dark", "Dark S02E01.mkv"))
         Dim Settings = StandInSettings("de")
         Settings.TVShow.CreateSeasonFolder = True
 
@@ -90,7 +93,7 @@ Public Class JobTests
         Assert.Equal(2, Multi.Split({"<episodedetails>"}, StringSplitOptions.None).Length - 1)
         Assert.Single(Directory.GetFiles(Season1, "Breaking Bad - S01E03 - *.mkv"))
         Assert.Single(Directory.GetFiles(Path.Combine(Show, "Staffel 02"), "Breaking Bad - S02E09 - Episode 09 US.nfo"))
-        Assert.True(File.Exists(Path.Combine(Folder, "Strombi", "Staffel 01", "Stromberg - S01E01 - Der Parkplatz.nfo")))
+        Assert.True(File.Exists(Path.Combine(Folder, "Strombi", "Staffel 01", "Stromberg - S01E02 - Der Lehrling.nfo")))
         Assert.True(File.Exists(Path.Combine(Folder, "Dark", "Staffel 01", "Dark - S01E02 - Lügen.nfo")))
     End Sub
 
@@ -133,11 +136,16 @@ Public Class JobTests
     <Fact>
     Public Sub ToolBox_prints_only_progress_lines()
         Dim Folder = NewFolder()
+        AddMedia(Folder, "Alien (1979).mkv")
+        AddMedia(Folder, "Apollo 13.mkv")
         Dim Output = Run(StandInSettings("en"), Folder, "--Type:movies", "--Folder:" & Folder, "--ToolBox:True")
 
         Dim Lines = Output.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Contains(Lines, Function(l) l.StartsWith("#|MOVIE - SEARCH|"))
         Assert.All(Lines, Sub(l) Assert.Matches("^#\|[^|]*\|[^|]*\|\d+\.\d\d\|[^|]*\|[^|]*\|$", l))
+        ' Each movie file adds its share, with a projected total beside it.
+        Assert.Contains(Lines, Function(l) Regex.IsMatch(l, "\|50\.00\|[\d:]+\|\d\d:\d\d:\d\d\|$"))
+        Assert.Contains(Lines, Function(l) l.Contains("|100.00|"))
     End Sub
 
     <Fact>
