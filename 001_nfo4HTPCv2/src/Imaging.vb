@@ -156,12 +156,10 @@ Module Imaging
                                 ImageFile = IO.Path.Combine(Folder, CheckFileFolder(sFileName))
                             End If
 
-                            ' delete if refresh
-                            If Main.doRefresh.Images AndAlso IO.File.Exists(ImageFile) Then IO.File.Delete(ImageFile)
-
                             ' Existing files are left alone: no download, resize, overlay or
-                            ' optimize.
-                            If Not IO.File.Exists(ImageFile) Then
+                            ' optimize. On refresh, DownloadImage replaces one only by a valid
+                            ' download.
+                            If Main.doRefresh.Images OrElse Not IO.File.Exists(ImageFile) Then
 
                                 ' The status line is shown once per call, on the first file that
                                 ' needs downloading.
@@ -171,11 +169,11 @@ Module Imaging
                                     DownloadStatus = True
                                 End If
 
-                                DownloadImage(Image_Original_URL, ImageFile)
+                                Dim Downloaded As Boolean = DownloadImage(Image_Original_URL, ImageFile)
 
                                 ' DownloadImage removes invalid downloads, so post-processing runs
-                                ' only on a file that is there.
-                                If IO.File.Exists(ImageFile) Then
+                                ' only on a file that was just saved.
+                                If Downloaded Then
 
 
                                     ' ImageResize does nothing unless the Resize setting is on, so
@@ -273,9 +271,9 @@ Module Imaging
 
     ''' <summary>
     ''' With image refresh on, downloads go to a ".new" file first. An existing ".new" file skips
-    ''' the download.
+    ''' the download. True when a valid image was saved.
     ''' </summary>
-    Private Sub DownloadImage(URL As String, ImageFile As String)
+    Private Function DownloadImage(URL As String, ImageFile As String) As Boolean
 
         ' download: will be named xxx.jpg.new 
         ' old: will be deleted
@@ -312,23 +310,25 @@ Module Imaging
                 ' absent.
                 If isImage(ImageFile) = False Then System.IO.File.Delete(ImageFile) ' picture invalid
             End If
+            Dim Saved As Boolean = System.IO.File.Exists(ImageFile)
 
             If Main.doRefresh.Images Then
                 ' delete old file if exists
-                If System.IO.File.Exists(ImageFile) AndAlso System.IO.File.Exists(ImageFile.Replace(".new", "")) Then System.IO.File.Delete(ImageFile.Replace(".new", ""))
+                If System.IO.File.Exists(ImageFile) AndAlso System.IO.File.Exists(IO.Path.ChangeExtension(ImageFile, Nothing)) Then System.IO.File.Delete(IO.Path.ChangeExtension(ImageFile, Nothing))
                 ' File.Move throws if the target exists, hence the delete first.
-                If System.IO.File.Exists(ImageFile) Then System.IO.File.Move(ImageFile, ImageFile.Replace(".new", ""))
+                If System.IO.File.Exists(ImageFile) Then System.IO.File.Move(ImageFile, IO.Path.ChangeExtension(ImageFile, Nothing))
             End If
+            Return Saved
         End If
-    End Sub
+        Return False
+    End Function
 
     ''' <summary>
     ''' Any failure to open or decode, including a missing file, counts as not an image.
     ''' </summary>
     Private Function isImage(ImageFile As String) As Boolean
         Try
-            Using fs As Stream = File.OpenRead(ImageFile)
-                Dim img As Image = Image.FromStream(fs)
+            Using fs As Stream = File.OpenRead(ImageFile), img As Image = Image.FromStream(fs)
             End Using
             Return True
         Catch ex As Exception
@@ -350,6 +350,7 @@ Module Imaging
                     Case ".png"
                         newImage.Save(ImageFile, ImageFormat.Png)
                 End Select
+                newImage.Dispose()
             End If
         End If
     End Sub
@@ -369,6 +370,8 @@ Module Imaging
         Finally
             ' resize image
             If img IsNot Nothing Then result = ResizeImage(img, size)
+            ' Without a resize the loaded bitmap is not disposed by ResizeImage.
+            If img IsNot Nothing AndAlso result Is Nothing Then img.Dispose()
         End Try
         Return result
     End Function

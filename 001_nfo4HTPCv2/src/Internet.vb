@@ -20,15 +20,16 @@ Module Internet
                 Return False
             End Try
         Else
-            Dim proc As New Process
-            proc.StartInfo.FileName = IO.Path.Combine(_Folder.Root, "wget.exe")
-            ' Quotes in the URL become %22 so they cannot close the quoted argument.
-            proc.StartInfo.Arguments = "--timeout=" & mSettings.Setting.Image.Timeout & " -q """ & URL.Replace("""", "%22") & """ -O """ & Filename & """"
-            proc.StartInfo.CreateNoWindow = True
-            proc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-            WriteLog(1, Logging.cProtocol.eLogType.INFO, "", "   Download with wget. Arguments: " & proc.StartInfo.Arguments)
-            proc.Start()
-            proc.WaitForExit()
+            Using proc As New Process
+                proc.StartInfo.FileName = IO.Path.Combine(_Folder.Root, "wget.exe")
+                ' Quotes in the URL become %22 so they cannot close the quoted argument.
+                proc.StartInfo.Arguments = "--timeout=" & mSettings.Setting.Image.Timeout & " -q """ & URL.Replace("""", "%22") & """ -O """ & Filename & """"
+                proc.StartInfo.CreateNoWindow = True
+                proc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                WriteLog(1, Logging.cProtocol.eLogType.INFO, "", "   Download with wget. Arguments: " & proc.StartInfo.Arguments)
+                proc.Start()
+                proc.WaitForExit()
+            End Using
             ' File existence alone counts as success.
             Return IO.File.Exists(Filename)
         End If

@@ -21,7 +21,7 @@ Module Main
     Public Property Arguments As New cCLI_Structure
     '----------------------------------------------------------------------
     Public Property Stat As New cState
-    Private Property StartTime As Date
+    Private Property StartTime As Date = Now()
     '----------------------------------------------------------------------
     Public Property doRefresh As New cRefresh
     Public Property GrabbingType As EGrabbingType

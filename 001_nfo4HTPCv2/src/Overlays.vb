@@ -237,19 +237,19 @@ Module Overlays
   End Function
 
   ''' <summary>
-  ''' Loads an image file through a memory copy.
+  ''' Loads an image file through a memory copy, which stays open for the image's lifetime as
+  ''' GDI+ needs.
   ''' </summary>
   ''' <param name="Filename">The filename.</param>
   ''' <returns></returns>
   Public Function LoadImage(Filename As String) As Image
     Using fs = New FileStream(Filename, FileMode.Open, FileAccess.Read)
-      Using ms = New MemoryStream()
-        ' The FileStream is closed once the copy is made, so the source file is not held open
-        ' after this returns.
-        fs.CopyTo(ms)
-        ms.Seek(0, SeekOrigin.Begin)
-        Return Bitmap.FromStream(ms)
-      End Using
+      Dim ms = New MemoryStream()
+      ' The FileStream is closed once the copy is made, so the source file is not held open
+      ' after this returns.
+      fs.CopyTo(ms)
+      ms.Seek(0, SeekOrigin.Begin)
+      Return Bitmap.FromStream(ms)
     End Using
   End Function
 #End Region

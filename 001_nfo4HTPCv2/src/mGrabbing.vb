@@ -34,13 +34,15 @@ Module mGrabbing
 
         Main.Status("Searching for files... ", True)
 
+        Dim NotMoved As New List(Of String)
         'create directory for each movie so the grabber can find more than one movie
         For Each sMoviefile As String In mSettings.Setting.FileExtensions.SelectMany(Function(f) IO.Directory.EnumerateFiles(Folder, f, IO.SearchOption.TopDirectoryOnly)).OrderBy(Function(f) f)
             Dim newDir = IO.Path.Combine(Folder, "00-" & My.Application.Info.Title & "-" & IO.Path.GetFileNameWithoutExtension(sMoviefile))
 
             Try
                 ' Opening with FileShare.None fails while another process still holds the file,
-                ' e.g. during a copy. The exception is logged and the file stays where it is.
+                ' e.g. during a copy. The exception is logged and the file stays where it is, left
+                ' out of this run.
                 Using fs As System.IO.FileStream = IO.File.Open(sMoviefile, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.None)
                 End Using
 
@@ -48,12 +50,13 @@ Module mGrabbing
                 IO.File.Move(sMoviefile, IO.Path.Combine(newDir, IO.Path.GetFileName(sMoviefile)))
             Catch ex As Exception
                 Logging.Errorlogging_ex(ex)
+                NotMoved.Add(sMoviefile)
             End Try
         Next
 
         ' Enumerated again over all subfolders so the files just moved into their own folders are
         ' included.
-        iMovieFiles = mSettings.Setting.FileExtensions.SelectMany(Function(f) IO.Directory.EnumerateFiles(Folder, f, IO.SearchOption.AllDirectories)).OrderBy(Function(f) f).ToList
+        iMovieFiles = mSettings.Setting.FileExtensions.SelectMany(Function(f) IO.Directory.EnumerateFiles(Folder, f, IO.SearchOption.AllDirectories)).Except(NotMoved).OrderBy(Function(f) f).ToList
 
         Main.Status(String.Format("{0} file(s) found", iMovieFiles.Count), True)
         Main.Stat.OnePercent = 100 / iMovieFiles.Count
@@ -221,7 +224,7 @@ Module mGrabbing
                         ' Any "<name>-trailer.*" file counts as success, including one that
                         ' already existed. The first trailer that succeeds ends the loop, and a
                         ' failed one moves on to the next.
-                        If IO.Directory.EnumerateFiles(IO.Path.GetDirectoryName(newTrailerFile), IO.Path.GetFileNameWithoutExtension(newTrailerFile) & ".*", IO.SearchOption.TopDirectoryOnly).Count = 0 Then
+                        If IO.Directory.EnumerateFiles(IO.Path.GetDirectoryName(newTrailerFile), IO.Path.GetFileName(newTrailerFile) & ".*", IO.SearchOption.TopDirectoryOnly).Count = 0 Then
                             Status("  Error while downloading", True)
                             Continue For
                         End If
@@ -1097,7 +1100,7 @@ skip:
         Next
 
         For Each subnode As System.Xml.XmlNode In nfocontent.GetElementsByTagName("uniqueid")
-            listUniqueIDs.Add(New Grabbing.UniqueID With {.ID = subnode.InnerText, .Provider = subnode.Attributes.GetNamedItem("type").InnerText.ToUpper})
+            listUniqueIDs.Add(New Grabbing.UniqueID With {.ID = subnode.InnerText, .Provider = subnode.Attributes.GetNamedItem("type")?.InnerText.ToUpper})
         Next
 
         listUniqueIDs.RemoveAll(Function(a) a.ID = "" Or a.Provider = "")

@@ -119,7 +119,7 @@ Public Class JobTests
         Dim Poster = Path.Combine(Folder, "Apollo 13", "Apollo 13-poster.jpg")
         Dim Settings = StandInSettings("en")
         Settings.Rename.RenameFiles = False
-        File.WriteAllText(NfoFile, "<movie><title>old</title><uniqueid type=""tmdb"">568</uniqueid></movie>")
+        File.WriteAllText(NfoFile, "<movie><title>old</title><uniqueid>568</uniqueid><uniqueid type=""tmdb"">568</uniqueid></movie>")
 
         Run(Settings, Folder, "--Type:movies", "--Folder:" & Folder, "--Refresh:tag")
         Assert.Equal("old", Nfo(NfoFile).SelectSingleNode("movie/title").InnerText)
@@ -131,6 +131,12 @@ Public Class JobTests
         File.WriteAllText(Poster, "")
         Run(Settings, Folder, "--Type:movies", "--Folder:" & Folder, "--Refresh:images")
         Assert.True(New FileInfo(Poster).Length > 0)
+
+        ' A failed download keeps the poster there is.
+        Dim Length = New FileInfo(Poster).Length
+        Settings.Server.TMDB_Images = "http://localhost:1/t/p/original"
+        Run(Settings, Folder, "--Type:movies", "--Folder:" & Folder, "--Refresh:images")
+        Assert.Equal(Length, New FileInfo(Poster).Length)
     End Sub
 
     <Fact>
@@ -163,6 +169,9 @@ Public Class JobTests
         Dim Folder = NewFolder()
         AddMedia(Folder, Path.Combine("Broken", "Broken.mkv"))
         File.WriteAllText(Path.Combine(Folder, "Broken", "Broken.nfo"), "<movie><title>unclosed</movie>")
+        ' A loose file that cannot be moved into its folder is left alone.
+        AddMedia(Folder, "Apollo 13.mkv")
+        AddMedia(Folder, Path.Combine("00-nfo4HTPCv2-Apollo 13", "Apollo 13.mkv"))
 
         Run(StandInSettings("en"), Folder, "--Type:movies", "--Folder:" & Folder)
 
@@ -170,5 +179,7 @@ Public Class JobTests
         Assert.Contains("Cannot read content from file", Log)
         Assert.Matches("\[ERROR \] \[MOVIE - SEARCH *\]", Log)
         Assert.Contains("StackTrace:", Log)
+        Assert.True(File.Exists(Path.Combine(Folder, "Apollo 13.mkv")))
+        Assert.Empty(Directory.GetFiles(Folder, "*.nfo"))
     End Sub
 End Class

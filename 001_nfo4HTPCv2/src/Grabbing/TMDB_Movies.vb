@@ -36,15 +36,17 @@ Public Class TMDB_Movies
     End Function
 
     Private OldLanguage As String = ""
+    Private OldCountry As String = ""
     ''' <summary>
-    ''' A non-empty language saves the current one first and "" restores it, so calls must come in
-    ''' pairs; only one level is kept.
+    ''' A non-empty language saves the current one and the country first and "" restores them, so
+    ''' calls must come in pairs; only one level is kept.
     ''' </summary>
     Private Sub SwitchLanguage(Language As String)
-        If Language <> "" Then OldLanguage = Client.DefaultLanguage Else Language = OldLanguage
+        Dim Country As String = Language
+        If Language <> "" Then OldLanguage = Client.DefaultLanguage : OldCountry = Client.DefaultCountry Else Language = OldLanguage : Country = OldCountry
         Client.DefaultLanguage = Language
         Client.DefaultImageLanguage = Language
-        Client.DefaultCountry = Language
+        Client.DefaultCountry = Country
     End Sub
 
     Public Function GetMovie(ID As String, Language As String, SplitMovie As SplitMovie) As CVideo
@@ -130,7 +132,7 @@ Public Class TMDB_Movies
                 .Images.MovieSet_Fanart = SetImage_TMDB(Details.Movie.BelongsToCollection.BackdropPath)
 
                 Dim CollectionDetails = Get_Collection(.Collection_ID, Language)
-                .Collection_Plot = IIf(CollectionDetails.Movie.Overview <> "", CollectionDetails.Movie.Overview, CollectionDetails.Movie_EN.Overview).ToString
+                If CollectionDetails.Movie IsNot Nothing Then .Collection_Plot = IIf(CollectionDetails.Movie.Overview <> "", CollectionDetails.Movie.Overview, CollectionDetails.Movie_EN.Overview).ToString
             End If
             .ExtraInfo = SplitMovie.Extras
             ' Collection members sort by release, e.g. "Alien", 1979, aired 1979-05-25 gives
@@ -223,6 +225,9 @@ Public Class TMDB_Movies
                 SwitchLanguage("")
             Catch ex As Exception
                 Main.Status("Error while grabbing: " & ex.Message, True)
+                SwitchLanguage("")
+                ' The localized text then has no fallback but itself.
+                FinalVar.Movie_EN = SetValues(FinalVar.Movie)
                 Return FinalVar
             End Try
         Else
@@ -251,6 +256,8 @@ Public Class TMDB_Movies
                 SwitchLanguage("")
             Catch ex As Exception
                 Main.Status("Error while grabbing: " & ex.Message, True)
+                SwitchLanguage("")
+                FinalVar.Movie_EN = SetValues(FinalVar.Movie)
                 Return FinalVar
             End Try
         Else
@@ -266,8 +273,8 @@ Public Class TMDB_Movies
 End Class
 
 ''' <summary>
-''' Movie holds the requested language and Movie_EN the English fallback; both are Nothing if the
-''' first request fails.
+''' Movie holds the requested language and Movie_EN the English fallback, or Movie again when
+''' that request fails; both are Nothing if the first request fails.
 ''' </summary>
 Friend Class Movie_Results
     Public Property Movie_EN As Movie

@@ -44,9 +44,9 @@ Public Class TVDB_TVShow
         For Each movie In Result.FindAll(Function(a) a.Id.StartsWith("series-"))
             Status($"Try to get translation for: {movie.Name} (ID: {movie.Id.Split("-"c)(1)})", True)
             ret.AddRange(SearchTVShow(CInt(movie.Id.Split("-"c)(1)), Language))
-            ' Stops once a result ID ends with the query, so a search by exact ID returns only
-            ' that series.
-            If movie.Id.EndsWith(Name) Then Exit For
+            ' Stops once a result ID equals the query, so a search by exact ID returns only that
+            ' series.
+            If movie.Id = "series-" & Name Then Exit For
         Next
         ' A single result with no translated name falls back to the name from the search hit.
         If ret.Count = 1 AndAlso ToString2(ret(0).Name) = "" Then ret(0).Name = Result(0).Name
@@ -96,7 +96,8 @@ Public Class TVDB_TVShow
 
         Status($"Grabbing on TVDB ({_Language})...", True)
 
-        Dim Series As SeriesExtendedRecordDto = Get_TVShow(CInt(ID), Language)
+        Dim OriginalName As String = ""
+        Dim Series As SeriesExtendedRecordDto = Get_TVShow(CInt(ID), Language, OriginalName)
         If Series Is Nothing Then Return Nothing
 
         With ret
@@ -110,7 +111,7 @@ Public Class TVDB_TVShow
             .IDs.Add(New UniqueID() With {.ID = Series.Id.ToString, .Provider = EData_Provider.TVDB.ToString})
             .IDs.Add(New UniqueID() With {.ID = GetRemoteID(Series.RemoteIds.ToList(), RemoteID_Type.IMDB), .Provider = EData_Provider.IMDB.ToString})
             .IDs.Add(New UniqueID() With {.ID = GetRemoteID(Series.RemoteIds.ToList(), RemoteID_Type.TMDB), .Provider = EData_Provider.TMDB.ToString})
-            .OriginalName = Series.Name
+            .OriginalName = OriginalName
             If Series.Companies.Count > 0 Then .Studio = Series.Companies(0).Name
             For Each Genre In Series.Genres
                 .Genres.Add(Genre.Name)
@@ -196,7 +197,7 @@ Public Class TVDB_TVShow
         Return ""
     End Function
 
-    Private Function Get_TVShow(ID As Integer, Language As String) As SeriesExtendedRecordDto
+    Private Function Get_TVShow(ID As Integer, Language As String, ByRef OriginalName As String) As SeriesExtendedRecordDto
         Dim Series As SeriesExtendedRecordDto
         Try
             Series = Client.SeriesExtended(ID).GetAwaiter().GetResult().Data
@@ -216,7 +217,8 @@ Public Class TVDB_TVShow
 
 
         ' A translation is requested only when the series lists the language, and only non-empty
-        ' values replace the base text.
+        ' values replace the base text; OriginalName keeps the base name.
+        OriginalName = Series.Name
         If Series.NameTranslations.Contains(Language) Or Series.OverviewTranslations.Contains(Language) Then
             Dim result = Client.SeriesTranslation(ID, Language).GetAwaiter().GetResult().Data
             If ToString2(result.Overview) <> "" Then Series.Overview = result.Overview
