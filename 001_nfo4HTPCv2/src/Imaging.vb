@@ -73,10 +73,10 @@ Module Imaging
 
             ' Every property is copied first, so kinds not downloaded below keep their URL in the
             ' result, while downloaded kinds get the local path.
-            For Each Image_Original In CType(images, CMedia_Images).GetType.GetProperties
-                For Each Image_tmp In CType(tmp, CMedia_Images).GetType.GetProperties
+            For Each Image_Original In images.GetType.GetProperties
+                For Each Image_tmp In tmp.GetType.GetProperties
                     If Image_tmp.Name = Image_Original.Name Then
-                        Image_tmp.SetValue(tmp, ToStringNull(Image_Original.GetValue(CType(images, CMedia_Images), Nothing)))
+                        Image_tmp.SetValue(tmp, ToStringNull(Image_Original.GetValue(images, Nothing)))
                         Exit For
                     End If
                 Next
@@ -84,8 +84,8 @@ Module Imaging
 
             ' Downloading Images
             Dim DownloadStatus As Boolean = False
-            For Each Image_Original In CType(images, CMedia_Images).GetType.GetProperties
-                Dim Image_Original_URL As String = ToStringNull(Image_Original.GetValue(CType(images, CMedia_Images), Nothing))
+            For Each Image_Original In images.GetType.GetProperties
+                Dim Image_Original_URL As String = ToStringNull(Image_Original.GetValue(images, Nothing))
                 If Not Image_Original_URL = "" Then
 
                     ' Fallback name is the lower-cased property name plus the URL's extension,
@@ -438,7 +438,7 @@ Module Imaging
     ''' <summary>
     ''' Exact, case-sensitive MIME match. Returns Nothing when no encoder matches.
     ''' </summary>
-    Private Function GetEncoderInfo(mimeType As [String]) As ImageCodecInfo
+    Private Function GetEncoderInfo(mimeType As String) As ImageCodecInfo
         Return ImageCodecInfo.GetImageEncoders.ToList.Find(Function(x) x.MimeType = mimeType)
     End Function
 

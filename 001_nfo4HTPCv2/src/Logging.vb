@@ -65,9 +65,8 @@ Module Logging
     Private Sub WriteLog(Protocol As cProtocol)
 
         'In Datei
-        Dim Temp() As String = Protocol.Text.Split(CChar(NewLineSeperator))
         ' Each part gets its own timestamp and the same type, module and ID.
-        For Each line As String In Temp
+        For Each line As String In Protocol.Text.Split(CChar(NewLineSeperator))
             Try
                 ' Fields are written in the order time, type, module, ID, text. Padding widens
                 ' short values but never cuts long ones. Write errors are swallowed so that

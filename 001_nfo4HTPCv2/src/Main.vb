@@ -29,8 +29,7 @@ Module Main
     Sub Main()
         'The application can exchange data using encrypted connections or certificate based authentication.
         'Older versions of the .NET Framework default to SSL3 or TLS 1.0, but newer versions negotiate the highest mutually supported version. 
-        System.Net.ServicePointManager.SecurityProtocol = CType(System.Net.SecurityProtocolType.Tls12, _
-                                       System.Net.SecurityProtocolType)
+        System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
         ' The log files are rotated before anything else writes, because every Status call also
         ' appends to the current log.
@@ -190,8 +189,7 @@ Module Main
         ' This is the zero-based day of the year. Build 40 falls 40 days into its year and gives
         ' "040", so version 2.3 reads "2.03.040".
         Dim _Day = DateDiff(DateInterval.Day, CDate(_Year), CDate(_Temp), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
-        Dim _Return = My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor.ToString("00") & "." & _Day.ToString("000") & IIf(withDate, " (" & _Temp & ")", "").ToString
-        Return _Return
+        Return My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor.ToString("00") & "." & _Day.ToString("000") & IIf(withDate, " (" & _Temp & ")", "").ToString
     End Function
     ''' <summary>
     ''' Every message is logged first, even in ToolBox mode, where the text itself is not printed.

@@ -265,10 +265,9 @@ Module mGrabbing
 
         'remove the year and save it
         If m.Success Then
-            Dim tmpName = m.Groups(2).Value
             Dim iResult As Integer
 
-            Integer.TryParse(tmpName, iResult)
+            Integer.TryParse(m.Groups(2).Value, iResult)
             SplittedMovie.Year = iResult
             SplittedMovie.Name = SplittedMovie.Name.Replace(m.Value, "")
         End If
@@ -982,7 +981,7 @@ skip:
                                 DownloadImages(Episode.Images, Foldername, eImage_Type.Shows, New cImageDownloader With {.Show_Episodenname = IO.Path.GetFileNameWithoutExtension(fiSeriesFile)}, False, "")
                                 ' Season images are cleared after their first download so later
                                 ' episodes of the same season do not fetch them again.
-                                DownloadImages(Season.Images, Resul_TVShow.Folder, eImage_Type.Shows, New cImageDownloader With {.Show_Staffel = CStr(Season.SeasonNumber.ToString("00"))}, True, "")
+                                DownloadImages(Season.Images, Resul_TVShow.Folder, eImage_Type.Shows, New cImageDownloader With {.Show_Staffel = Season.SeasonNumber.ToString("00")}, True, "")
                                 Season.Images = New CMedia_Images
                             Next
                         Next

@@ -2,11 +2,9 @@ Imports System.Net.WebRequestMethods
 Imports System.Runtime.Remoting.Contexts
 Imports System.Web
 Imports System.Xml
-Imports FanartTv
 Imports Newtonsoft.Json
 Imports System.Web.HttpUtility
 Imports System.Linq
-Imports TMDbLib.Objects.TV
 Imports TvDbSharper
 Namespace Grabbing
 ''' <summary>
