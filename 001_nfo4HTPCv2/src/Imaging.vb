@@ -285,12 +285,12 @@ Module Imaging
             URL = LastURL & URL.Substring(URL.IndexOf(":") + 1)
             Status("  Downloading: " & System.IO.Path.GetFileNameWithoutExtension(ImageFile), True)
             WriteLog(1, Logging.cProtocol.eLogType.INFO, "", "   " & URL)
-            ' Downloaded ends up True when the transfer failed or the file is not a readable
-            ' image, so True here means a retry is needed.
-            Dim Downloaded As Boolean = Download(URL, ImageFile) = False
+            ' Failed ends up True when the transfer failed or the file is not a readable image,
+            ' so True here means a retry is needed.
+            Dim Failed As Boolean = Download(URL, ImageFile) = False
 
-            If Not Downloaded Then Downloaded = isImage(ImageFile) = False
-            If Downloaded Then
+            If Not Failed Then Failed = isImage(ImageFile) = False
+            If Failed Then
                 'Download failed: try other http/https
                 Select Case LastURL
                     Case "http:"
@@ -387,15 +387,14 @@ Module Imaging
         'original
         Dim oBitmap As Bitmap = CType(img, Bitmap)
         Dim iDivisionFactor As Double = 1
-        ' fFactorW holds the height ratio and fFactorH the width ratio. The larger one wins, so
-        ' both sides fit and the aspect ratio is kept. E.g. 3000x1500 into 1920x1080 gives ratios
-        ' 1.389 and 1.5625, factor 1.5625, result 1920x960.
-        Dim fFactorW As Double = oBitmap.Height / size.Height
-        Dim fFactorH As Double = oBitmap.Width / size.Width
+        ' The larger ratio wins, so both sides fit and the aspect ratio is kept. E.g. 3000x1500
+        ' into 1920x1080 gives ratios 1.389 and 1.5625, factor 1.5625, result 1920x960.
+        Dim fFactorH As Double = oBitmap.Height / size.Height
+        Dim fFactorW As Double = oBitmap.Width / size.Width
         ' After the early return at least one ratio exceeds 1, so this always applies and the
         ' image only shrinks.
-        If fFactorW > 1 Or fFactorH > 1 Then
-            If fFactorH < fFactorW Then iDivisionFactor = fFactorW Else iDivisionFactor = fFactorH
+        If fFactorH > 1 Or fFactorW > 1 Then
+            If fFactorW < fFactorH Then iDivisionFactor = fFactorH Else iDivisionFactor = fFactorW
         End If
 
         'resize

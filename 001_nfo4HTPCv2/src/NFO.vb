@@ -129,12 +129,12 @@ Module NFO
 		If Video.MediaInfo.Runtime > 0 Then
 			AddElement(xmlDoc, "runtime", Video.MediaInfo.Runtime.ToString)
 		End If
-		Genre = ""
-		For Each Gen In Video.MediaInfo.Audio
-			Genre = Genre & "|" & Gen.Language
+		Dim Languages As String = ""
+		For Each AudioStream In Video.MediaInfo.Audio
+			Languages = Languages & "|" & AudioStream.Language
 		Next
 		' Example: "|en|de" becomes "en|de". Duplicate languages are kept.
-		If Genre <> "" Then AddElement(xmlDoc, "language", Genre.Substring(1))
+		If Languages <> "" Then AddElement(xmlDoc, "language", Languages.Substring(1))
 
 		AddElement(xmlDoc, "Status", Video.Status)
 

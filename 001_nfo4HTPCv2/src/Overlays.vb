@@ -17,21 +17,21 @@ Module Overlays
   ''' For a 1000x1500 poster, the image is 970x1410 at (15,75), leaving 15 px below it.
   ''' </summary>
   Public Function SetOverlay_Image(ImageFile As String, Type As ImageType, Optional VideoFormat As String = "", Optional SeasonNumber As Integer = -1) As Image
-    Dim Size_Overlay = New Bitmap(Setting.Image.Resize_Poster.Width, Setting.Image.Resize_Poster.Height)
+    Dim Poster = New Bitmap(Setting.Image.Resize_Poster.Width, Setting.Image.Resize_Poster.Height)
 
 
     Dim Padding As Integer = 15
     Dim OverlayHeight As Integer = 5
 
-    Using g As Graphics = FromImage(Size_Overlay)
+    Using g As Graphics = FromImage(Poster)
       'Image
-      Dim Bmp As Image = ResizeImage(LoadImage(ImageFile), Size_Overlay.Width, Size_Overlay.Height, True)
-      Bmp = CropImage(Bmp, Size_Overlay.Width, Size_Overlay.Height)
+      Dim Bmp As Image = ResizeImage(LoadImage(ImageFile), Poster.Width, Poster.Height, True)
+      Bmp = CropImage(Bmp, Poster.Width, Poster.Height)
 
       'Folder image includes a-little-border for ratio
       Bmp = CropImage(
-        ResizeImage(Bmp, Size_Overlay.Width - 2 * Padding, Size_Overlay.Height - 2 * Padding),
-        Size_Overlay.Width - 2 * Padding, Size_Overlay.Height - (1 + OverlayHeight) * Padding)
+        ResizeImage(Bmp, Poster.Width - 2 * Padding, Poster.Height - 2 * Padding),
+        Poster.Width - 2 * Padding, Poster.Height - (1 + OverlayHeight) * Padding)
 
       ' New Overlay
       Dim Overlay As Brush = New SolidBrush(Color.Yellow)
@@ -77,11 +77,11 @@ Module Overlays
 
       ' SourceOver lets transparent parts of the band and badge blend over the fill.
       SetQuality(g, True)
-      g.FillRectangle(Overlay, New Rectangle(0, 0, Size_Overlay.Width, Size_Overlay.Height))
+      g.FillRectangle(Overlay, New Rectangle(0, 0, Poster.Width, Poster.Height))
       g.DrawImage(Bmp, Padding, OverlayHeight * Padding)
 
 
-      Dim TextOverlay As New Bitmap(Size_Overlay.Width, OverlayHeight * Padding)
+      Dim TextOverlay As New Bitmap(Poster.Width, OverlayHeight * Padding)
 
       Using g_Overlay As Graphics = FromImage(TextOverlay)
         SetQuality(g_Overlay, True)
@@ -111,7 +111,7 @@ Module Overlays
       g.DrawImage(TextOverlay, 0, 0)
 
     End Using
-    Return Size_Overlay
+    Return Poster
   End Function
 
 

@@ -67,15 +67,15 @@ Module mGrabbing
 
             Dim SplittedMovie = SplitMovieName(sMoviefile)
 
-            Dim f_noID As String = IO.Path.GetDirectoryName(sMoviefile)
+            Dim MovieFolder As String = IO.Path.GetDirectoryName(sMoviefile)
             ' Example: template "{movie}.nfo" and file "Alien (1979).mkv" give "Alien (1979).nfo"
             ' in the same folder.
-            Dim f_ID As String = IO.Path.Combine(f_noID, mSettings.Setting.Filenaming.Movie.File_NFO.Replace("{movie}", IO.Path.GetFileNameWithoutExtension(sMoviefile)))
+            Dim NFO_File As String = IO.Path.Combine(MovieFolder, mSettings.Setting.Filenaming.Movie.File_NFO.Replace("{movie}", IO.Path.GetFileNameWithoutExtension(sMoviefile)))
 
             Dim searchResults = New List(Of Result_SearchVideo)
             ' Or evaluates both sides. An online search happens when no nfo exists or when its IDs
             ' are to be ignored.
-            If Not IO.File.Exists(f_ID) Or mSettings.Setting.Ignore_nfo_IDs Then
+            If Not IO.File.Exists(NFO_File) Or mSettings.Setting.Ignore_nfo_IDs Then
                 searchResults = GetMovies(SplittedMovie.Name, Language, SplittedMovie.Year)
 
                 ' GetMovies returns Nothing only when TMDB had no hits at all. An empty list,
@@ -87,7 +87,7 @@ Module mGrabbing
                     searchResults = GetMovies(SplittedMovie.Name, Language, SplittedMovie.Year)
                 End If
             Else
-                Dim nfocontent As XmlDocument = XML.OpenXML(f_ID)
+                Dim nfocontent As XmlDocument = XML.OpenXML(NFO_File)
                 Dim uIDs = GetUniqueIDs(nfocontent)
 
                 ' A TMDB id in the existing nfo is used directly without a search. The title comes
@@ -174,8 +174,8 @@ Module mGrabbing
                 Status("Writing movie nfo-file", True)
                 ' On an NFO refresh the old file is removed so the next line writes a new one.
                 ' Otherwise an existing nfo is kept untouched.
-                If IO.File.Exists(f_ID) AndAlso Main.doRefresh.NFO Then DeleteFile(f_ID)
-                If Not IO.File.Exists(f_ID) Then SaveNFO(f_ID, CreateNFO(Movie, NFO.ENFO_Type.movie, Nothing, Nothing, False, Nothing))
+                If IO.File.Exists(NFO_File) AndAlso Main.doRefresh.NFO Then DeleteFile(NFO_File)
+                If Not IO.File.Exists(NFO_File) Then SaveNFO(NFO_File, CreateNFO(Movie, NFO.ENFO_Type.movie, Nothing, Nothing, False, Nothing))
 
                 Movie.Images = ClearFanart(Movie.Images, -1)
 
@@ -185,7 +185,7 @@ Module mGrabbing
 
                 ' Images are saved before the rename. They go next to the original file and are
                 ' named after its original name.
-                DownloadImages(Movie.Images, f_noID, eImage_Type.Movie, New cImageDownloader With {.Movie_Filmname = IO.Path.GetFileNameWithoutExtension(sMoviefile), .Movie_Filmreihe = Movie.Collection}, False, vidFormat)
+                DownloadImages(Movie.Images, MovieFolder, eImage_Type.Movie, New cImageDownloader With {.Movie_Filmname = IO.Path.GetFileNameWithoutExtension(sMoviefile), .Movie_Filmreihe = Movie.Collection}, False, vidFormat)
 
                 sMoviefile = Files.Rename(sMoviefile, mSettings.Setting.Rename.Movie, Movie.MediaInfo)
 
@@ -195,18 +195,18 @@ Module mGrabbing
                     Thread.Sleep(25)
                 Loop Until IO.File.Exists(sMoviefile)
 
-                f_noID = IO.Path.GetDirectoryName(sMoviefile)
+                MovieFolder = IO.Path.GetDirectoryName(sMoviefile)
                 ' The nfo path is rebuilt from the renamed file and the old extension, not from
                 ' the naming template. Example: renamed "Alien (1979).mkv" gives "Alien
                 ' (1979).nfo".
-                f_ID = IO.Path.Combine(f_noID, IO.Path.GetFileNameWithoutExtension(sMoviefile) & IO.Path.GetExtension(f_ID))
+                NFO_File = IO.Path.Combine(MovieFolder, IO.Path.GetFileNameWithoutExtension(sMoviefile) & IO.Path.GetExtension(NFO_File))
 
                 'Grab Trailer
                 If mSettings.Setting.Movies.Trailer_Download AndAlso IO.File.Exists("yt-dlp.exe") Then
                     For Each Trailer As CVideo.CTrailer In Movie.Trailer
                         Status("Downloading trailer: " & Trailer.URL, True)
 
-                        Dim newTrailerFile = IO.Path.Combine(IO.Path.GetDirectoryName(f_ID), IO.Path.GetFileNameWithoutExtension(f_ID) & "-trailer")
+                        Dim newTrailerFile = IO.Path.Combine(IO.Path.GetDirectoryName(NFO_File), IO.Path.GetFileNameWithoutExtension(NFO_File) & "-trailer")
 
                         Using c As New Process
                             c.StartInfo.FileName = "yt-dlp.exe"
@@ -233,14 +233,14 @@ Module mGrabbing
                     Next
                 End If
 
-                NFO.LoReplaceNFO.Add(f_ID)
+                NFO.LoReplaceNFO.Add(NFO_File)
 
                 ' Both branches leave the loop. A leftover cover.jpg is deleted unless it is the
                 ' configured poster name.
                 If mSettings.Setting.Filenaming.Movie.Image_Poster.ToLower = "cover.jpg" Then
                     Exit For
                 Else
-                    DeleteFile(IO.Path.Combine(f_noID, "cover.jpg"))
+                    DeleteFile(IO.Path.Combine(MovieFolder, "cover.jpg"))
                 End If
                 Exit For
                 #End Region
@@ -545,10 +545,10 @@ Module mGrabbing
             ' Placeholders are skipped, and Exit For at the end means only the first real result
             ' is processed.
             For Each TVShow As Result_SearchVideo In TVShows.FindAll(Function(a) a.ID <> "0")
-                Dim StaffelnFromDB As List(Of String) = TVShowFiles.TVShow_Files.FindAll(Function(a) a.ToLower.StartsWith(TVShowFiles.Folder.ToLower & IO.Path.DirectorySeparatorChar))
+                Dim FolderFiles As List(Of String) = TVShowFiles.TVShow_Files.FindAll(Function(a) a.ToLower.StartsWith(TVShowFiles.Folder.ToLower & IO.Path.DirectorySeparatorChar))
 
                 ' Only seasons that still have files without an nfo are requested.
-                Dim dbTV = GetTVShow(TVShow, TVShowFiles.Language, GetSeasonsFromFiles(StaffelnFromDB))
+                Dim dbTV = GetTVShow(TVShow, TVShowFiles.Language, GetSeasonsFromFiles(FolderFiles))
 
                 If IsNothing(aDir) OrElse dbTV Is Nothing Then Exit For
 
@@ -567,9 +567,9 @@ Module mGrabbing
 
                 SavedImages_Show = DownloadImages(dbTV.Images, TVShowFiles.Folder, eImage_Type.Shows, New cImageDownloader, False, "")
 
-                ' Episodes are handled before the folder rename, so the paths in StaffelnFromDB
+                ' Episodes are handled before the folder rename, so the paths in FolderFiles
                 ' are still valid.
-                GetEpisodes(dbTV, StaffelnFromDB, TVShowFiles)
+                GetEpisodes(dbTV, FolderFiles, TVShowFiles)
 
                 DeleteFile(IO.Path.Combine(TVShowFiles.Folder, "cover.jpg"))
                 DeleteFile(IO.Path.Combine(TVShowFiles.Folder, "small_cover.jpg"))
@@ -662,14 +662,14 @@ skip:
     ''' its name is parsed, and a failed delete is ignored. "TMDB-123-x.txt" gives id "123".
     ''' </summary>
     Private Sub GetFileID(ByVal Folder As String, ByRef IDs As List(Of Grabbing.UniqueID))
-        Dim strEnum As EData_Provider() = System.Enum.GetValues(GetType(EData_Provider))
+        Dim Providers As EData_Provider() = System.Enum.GetValues(GetType(EData_Provider))
 
-        For i As Integer = 0 To strEnum.Length - 1
-            Dim manager As EData_Provider = strEnum(i)
+        For i As Integer = 0 To Providers.Length - 1
+            Dim Provider As EData_Provider = Providers(i)
 
-            If Not IDs.Exists(Function(a) a.Provider = manager.ToString) Then
+            If Not IDs.Exists(Function(a) a.Provider = Provider.ToString) Then
 
-                Dim IDFiles = IO.Directory.EnumerateFiles(Folder, manager.ToString & "-*.*", IO.SearchOption.TopDirectoryOnly).ToList
+                Dim IDFiles = IO.Directory.EnumerateFiles(Folder, Provider.ToString & "-*.*", IO.SearchOption.TopDirectoryOnly).ToList
 
                 If IDFiles.Count = 1 Then
                     Try
@@ -678,10 +678,10 @@ skip:
 
                     End Try
 
-                    Dim uniqeID = New Grabbing.UniqueID With {.Provider = manager.ToString, .ID = IO.Path.GetFileNameWithoutExtension(IDFiles.Item(0)).Split("-")(1)}
+                    Dim FileID = New Grabbing.UniqueID With {.Provider = Provider.ToString, .ID = IO.Path.GetFileNameWithoutExtension(IDFiles.Item(0)).Split("-")(1)}
 
-                    Status($"{uniqeID.Provider}id from existing file: {uniqeID.ID}", True)
-                    IDs.Add(uniqeID)
+                    Status($"{FileID.Provider}id from existing file: {FileID.ID}", True)
+                    IDs.Add(FileID)
                 End If
             End If
         Next
@@ -803,15 +803,15 @@ skip:
     Public Function IsEnglish(ByVal Content As String) As Boolean
 
         If Not String.IsNullOrWhiteSpace(Content) Then
-            Dim len = 0
+            Dim FoundWords = 0
 
-            For Each symbol In mSettings.Setting.IdentifyLanguage.WordsToIdentifyEnglish
-                If Regex.IsMatch(Content, "(\s)(" + symbol + ")[\s.?!;:,]") Then
-                    len += 1
+            For Each Word In mSettings.Setting.IdentifyLanguage.WordsToIdentifyEnglish
+                If Regex.IsMatch(Content, "(\s)(" + Word + ")[\s.?!;:,]") Then
+                    FoundWords += 1
                 End If
             Next
 
-            If len >= mSettings.Setting.IdentifyLanguage.IdentifyMinimumDifferentWords Then
+            If FoundWords >= mSettings.Setting.IdentifyLanguage.IdentifyMinimumDifferentWords Then
                 Return True
             End If
         End If
@@ -889,7 +889,7 @@ skip:
     ''' A file without SxxEyy but ending in 3 or 4 digits is renamed on disk: "Show 105.mkv" becomes
     ''' "Show 105 S1E05.mkv".
     ''' </summary>
-    Private Sub GetEpisodes(ByVal TVShow As CVideo, ByVal TVShow_Files As List(Of String), ByVal Resul_TVShow As Result_SearchTVShow)
+    Private Sub GetEpisodes(ByVal TVShow As CVideo, ByVal TVShow_Files As List(Of String), ByVal Result_TVShow As Result_SearchTVShow)
 
         For Each fiSeriesFile As String In TVShow_Files
             Dim Foldername As String = IO.Path.GetDirectoryName(fiSeriesFile)
@@ -948,10 +948,10 @@ skip:
 
                     For Each Season As CVideo_Season In TVShow.Seasons.FindAll(Function(a) a.SeasonNumber = CInt(iSeason))
 
-                        For Each simpEpisode As String In iEpisode
+                        For Each sEpisode As String In iEpisode
 
 
-                            Dim EpisodesFromDB = Season.Episodes.FindAll(Function(a) a.EpisodeNumber = CInt(simpEpisode))
+                            Dim EpisodesFromDB = Season.Episodes.FindAll(Function(a) a.EpisodeNumber = CInt(sEpisode))
 
                             'If the file is a multiepisode then copy the nfo to all episodes
 
@@ -969,19 +969,19 @@ skip:
                                 Dim TMP_File As String = IO.Path.GetTempFileName()
                                 SaveNFO(TMP_File, CreateNFO(TVShow, NFO.ENFO_Type.episodedetails, Season, Episode, nfoCreated, Nothing))
 
-                                Dim xx = IO.File.ReadAllLines(TMP_File).ToList
+                                Dim Lines = IO.File.ReadAllLines(TMP_File).ToList
 
                                 ' All episodes of the file go into one nfo text, with the first
                                 ' two lines of every episode after the first dropped.
-                                If EpisodeInfo <> "" Then xx.RemoveRange(0, 2)
-                                EpisodeInfo &= String.Join(vbNewLine, xx.ToArray) & vbNewLine
+                                If EpisodeInfo <> "" Then Lines.RemoveRange(0, 2)
+                                EpisodeInfo &= String.Join(vbNewLine, Lines.ToArray) & vbNewLine
 
                                 DeleteFile(TMP_File)
 
                                 DownloadImages(Episode.Images, Foldername, eImage_Type.Shows, New cImageDownloader With {.Show_Episodenname = IO.Path.GetFileNameWithoutExtension(fiSeriesFile)}, False, "")
                                 ' Season images are cleared after their first download so later
                                 ' episodes of the same season do not fetch them again.
-                                DownloadImages(Season.Images, Resul_TVShow.Folder, eImage_Type.Shows, New cImageDownloader With {.Show_Staffel = Season.SeasonNumber.ToString("00")}, True, "")
+                                DownloadImages(Season.Images, Result_TVShow.Folder, eImage_Type.Shows, New cImageDownloader With {.Show_Staffel = Season.SeasonNumber.ToString("00")}, True, "")
                                 Season.Images = New CMedia_Images
                             Next
                         Next
@@ -995,15 +995,15 @@ skip:
                     ' objects are changed in place: name "Episode 05", empty plot, aired date and
                     ' images.
                     If EpisodeInfo = "" AndAlso mSettings.Setting.TVShow.Create_Episode_NFO_On_Missing_Info Then
-                        For iEpisodeNR As Integer = CInt(iSeason) To 0 Step -1
-                            If Not TVShow.Seasons.Exists(Function(a) a.SeasonNumber = iEpisodeNR) Then
-                                TVShow.Seasons.Add(New CVideo_Season With {.SeasonNumber = iEpisodeNR})
+                        For iSeasonNR As Integer = CInt(iSeason) To 0 Step -1
+                            If Not TVShow.Seasons.Exists(Function(a) a.SeasonNumber = iSeasonNR) Then
+                                TVShow.Seasons.Add(New CVideo_Season With {.SeasonNumber = iSeasonNR})
                             End If
 
-                            For Each Season As CVideo_Season In TVShow.Seasons.FindAll(Function(a) a.SeasonNumber = iEpisodeNR)
-                                For Each simpEpisode As String In iEpisode
+                            For Each Season As CVideo_Season In TVShow.Seasons.FindAll(Function(a) a.SeasonNumber = iSeasonNR)
+                                For Each sEpisode As String In iEpisode
 
-                                    For sepisodeNR As Integer = CInt(simpEpisode) To 1 Step -1
+                                    For sepisodeNR As Integer = CInt(sEpisode) To 1 Step -1
 
                                         If Not Season.Episodes.Exists(Function(a) a.EpisodeNumber = sepisodeNR) Then
                                             Season.Episodes.Add(New CVideo_Season_Episode With {.EpisodeNumber = sepisodeNR})
@@ -1012,15 +1012,15 @@ skip:
 
                                         For Each Episode As CVideo_Season_Episode In Season.Episodes.FindAll(Function(a) a.EpisodeNumber = sepisodeNR)
                                             TVShow.SelectedSeason = CInt(iSeason)
-                                            TVShow.SelectedEpisode = CInt(simpEpisode)
+                                            TVShow.SelectedEpisode = CInt(sEpisode)
 
                                             Season.SeasonNumber = CInt(iSeason)
-                                            Episode.EpisodeNumber = CInt(simpEpisode)
+                                            Episode.EpisodeNumber = CInt(sEpisode)
 
                                             Episode.Images = New CMedia_Images
                                             Episode.Aired = ""
                                             Episode.Plot = ""
-                                            Episode.EpisodeName = "Episode " & simpEpisode
+                                            Episode.EpisodeName = "Episode " & sEpisode
 
                                             Dim TMP_File As String = IO.Path.GetTempFileName()
                                             SaveNFO(TMP_File, CreateNFO(TVShow, NFO.ENFO_Type.episodedetails, Season, Episode, False, Nothing))
@@ -1090,10 +1090,10 @@ skip:
             End Select
         Next
 
-        For Each probidername As String In {"imdbid", "tmdbid", "tvdbid"}
-            For Each subnode As System.Xml.XmlNode In nfocontent.GetElementsByTagName(probidername)
+        For Each ProviderTag As String In {"imdbid", "tmdbid", "tvdbid"}
+            For Each subnode As System.Xml.XmlNode In nfocontent.GetElementsByTagName(ProviderTag)
                 If subnode.ParentNode.Name = nfocontent.DocumentElement.Name Then 'movie or tvshow
-                    listUniqueIDs.Add(New Grabbing.UniqueID With {.ID = subnode.InnerText, .Provider = probidername.ToUpper.Substring(0, 4)})
+                    listUniqueIDs.Add(New Grabbing.UniqueID With {.ID = subnode.InnerText, .Provider = ProviderTag.ToUpper.Substring(0, 4)})
                 End If
             Next
         Next

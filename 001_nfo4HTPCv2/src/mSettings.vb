@@ -70,12 +70,12 @@ Module mSettings
 
 #Region "Functions"
   Public Function TranslateLanguageCode(TwoLetter As String) As String
-    Dim lique As Globalization.CultureInfo
-    For Each lique In Globalization.CultureInfo.GetCultures(Globalization.CultureTypes.AllCultures)
+    Dim Culture As Globalization.CultureInfo
+    For Each Culture In Globalization.CultureInfo.GetCultures(Globalization.CultureTypes.AllCultures)
       ' User custom cultures are skipped, and the first built-in match wins.
-      If (lique.CultureTypes And Globalization.CultureTypes.UserCustomCulture) <> Globalization.CultureTypes.UserCustomCulture Then
-        If lique.TwoLetterISOLanguageName.ToLower = TwoLetter.ToLower Then
-          Return lique.ThreeLetterISOLanguageName
+      If (Culture.CultureTypes And Globalization.CultureTypes.UserCustomCulture) <> Globalization.CultureTypes.UserCustomCulture Then
+        If Culture.TwoLetterISOLanguageName.ToLower = TwoLetter.ToLower Then
+          Return Culture.ThreeLetterISOLanguageName
         End If
       End If
     Next

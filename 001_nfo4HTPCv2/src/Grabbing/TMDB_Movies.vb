@@ -132,7 +132,7 @@ Public Class TMDB_Movies
                 .Images.MovieSet_Fanart = SetImage_TMDB(Details.Movie.BelongsToCollection.BackdropPath)
 
                 Dim CollectionDetails = Get_Collection(.Collection_ID, Language)
-                If CollectionDetails.Movie IsNot Nothing Then .Collection_Plot = IIf(CollectionDetails.Movie.Overview <> "", CollectionDetails.Movie.Overview, CollectionDetails.Movie_EN.Overview).ToString
+                If CollectionDetails.Collection IsNot Nothing Then .Collection_Plot = IIf(CollectionDetails.Collection.Overview <> "", CollectionDetails.Collection.Overview, CollectionDetails.Collection_EN.Overview).ToString
             End If
             .ExtraInfo = SplitMovie.Extras
             ' Collection members sort by release, e.g. "Alien", 1979, aired 1979-05-25 gives
@@ -244,7 +244,7 @@ Public Class TMDB_Movies
     Private Function Get_Collection(ID As Integer, Language As String) As Collection_Results
         Dim FinalVar As New Collection_Results
         Try
-            FinalVar.Movie = Client.GetCollectionAsync(ID).Result
+            FinalVar.Collection = Client.GetCollectionAsync(ID).Result
         Catch ex As Exception
             Main.Status("Error while grabbing: " & ex.Message, True)
             Return FinalVar
@@ -252,20 +252,20 @@ Public Class TMDB_Movies
         If Not {"en", "us"}.Contains(Language.ToLower) Then
             Try
                 SwitchLanguage("EN")
-                FinalVar.Movie_EN = Client.GetCollectionAsync(ID).Result
+                FinalVar.Collection_EN = Client.GetCollectionAsync(ID).Result
                 SwitchLanguage("")
             Catch ex As Exception
                 Main.Status("Error while grabbing: " & ex.Message, True)
                 SwitchLanguage("")
-                FinalVar.Movie_EN = SetValues(FinalVar.Movie)
+                FinalVar.Collection_EN = SetValues(FinalVar.Collection)
                 Return FinalVar
             End Try
         Else
-            FinalVar.Movie_EN = FinalVar.Movie
+            FinalVar.Collection_EN = FinalVar.Collection
         End If
 
-        FinalVar.Movie = SetValues(FinalVar.Movie)
-        FinalVar.Movie_EN = SetValues(FinalVar.Movie_EN)
+        FinalVar.Collection = SetValues(FinalVar.Collection)
+        FinalVar.Collection_EN = SetValues(FinalVar.Collection_EN)
 
         Return FinalVar
     End Function
@@ -281,7 +281,7 @@ Friend Class Movie_Results
     Public Property Movie As Movie
 End Class
 Friend Class Collection_Results
-    Public Property Movie_EN As Collection
-    Public Property Movie As Collection
+    Public Property Collection_EN As Collection
+    Public Property Collection As Collection
 End Class
 End Namespace

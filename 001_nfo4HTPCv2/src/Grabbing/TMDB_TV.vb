@@ -25,10 +25,10 @@ Public Class TMDB_TVShow
 			Return lResult
 		End Try
 
-		For Each MovieFound As TMDbLib.Objects.Search.SearchTv In lSearchContainer.Results
+		For Each ShowFound As TMDbLib.Objects.Search.SearchTv In lSearchContainer.Results
 			' Each search hit costs a second request for its details. A hit whose lookup fails is
 			' left out and does not stop the others.
-			lResult.AddRange(SearchTVShow(MovieFound.Id, Language))
+			lResult.AddRange(SearchTVShow(ShowFound.Id, Language))
 		Next
 
 		Return lResult

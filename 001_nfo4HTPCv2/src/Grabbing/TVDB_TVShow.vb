@@ -39,12 +39,12 @@ Public Class TVDB_TVShow
 
         ' Only "series-" results are expanded, one translation request each; the number after the
         ' dash is the series ID.
-        For Each movie In Result.FindAll(Function(a) a.Id.StartsWith("series-"))
-            Status($"Try to get translation for: {movie.Name} (ID: {movie.Id.Split("-"c)(1)})", True)
-            ret.AddRange(SearchTVShow(CInt(movie.Id.Split("-"c)(1)), Language))
+        For Each Hit In Result.FindAll(Function(a) a.Id.StartsWith("series-"))
+            Status($"Try to get translation for: {Hit.Name} (ID: {Hit.Id.Split("-"c)(1)})", True)
+            ret.AddRange(SearchTVShow(CInt(Hit.Id.Split("-"c)(1)), Language))
             ' Stops once a result ID equals the query, so a search by exact ID returns only that
             ' series.
-            If movie.Id = "series-" & Name Then Exit For
+            If Hit.Id = "series-" & Name Then Exit For
         Next
         ' A single result with no translated name falls back to the name from the search hit.
         If ret.Count = 1 AndAlso ToString2(ret(0).Name) = "" Then ret(0).Name = Result(0).Name
