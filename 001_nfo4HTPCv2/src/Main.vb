@@ -184,12 +184,12 @@ Module Main
     Public Function GetVersion(Optional withDate As Boolean = True) As String
         ' The build number is read as days since 1 January 2000. Day and month are both 01, so the
         ' literal reads the same in day-first and month-first cultures.
-        Dim _Temp = DateAdd(DateInterval.Day, CDbl(My.Application.Info.Version.Build), CDate("01.01.2000")).ToShortDateString
-        Dim _Year = "01.01." & CStr(CDate(_Temp).Year)
+        Dim _BuildDate = DateAdd(DateInterval.Day, CDbl(My.Application.Info.Version.Build), CDate("01.01.2000")).ToShortDateString
+        Dim _Year = "01.01." & CStr(CDate(_BuildDate).Year)
         ' This is the zero-based day of the year. Build 40 falls 40 days into its year and gives
         ' "040", so version 2.3 reads "2.03.040".
-        Dim _Day = DateDiff(DateInterval.Day, CDate(_Year), CDate(_Temp), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
-        Return My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor.ToString("00") & "." & _Day.ToString("000") & IIf(withDate, " (" & _Temp & ")", "").ToString
+        Dim _Day = DateDiff(DateInterval.Day, CDate(_Year), CDate(_BuildDate), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
+        Return My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor.ToString("00") & "." & _Day.ToString("000") & IIf(withDate, " (" & _BuildDate & ")", "").ToString
     End Function
     ''' <summary>
     ''' Every message is logged first, even in ToolBox mode, where the text itself is not printed.
@@ -208,19 +208,19 @@ Module Main
         Dim Toolbox = CBool(Arguments.ToolBox)
         If Toolbox Then
             Dim Runtime = DateDiff(DateInterval.Second, StartTime, Now())
-            Dim _Temp = New ArrayList
-            _Temp.Add(Stat.Typ & " - " & Stat.ToDo)
-            _Temp.Add(IO.Path.GetFileNameWithoutExtension(Stat.File))
-            _Temp.Add(Stat.Percent.ToString("#00.00"))
-            _Temp.Add(FormatSeconds(Runtime, "HH:mm:ss"))
+            Dim _Fields = New ArrayList
+            _Fields.Add(Stat.Typ & " - " & Stat.ToDo)
+            _Fields.Add(IO.Path.GetFileNameWithoutExtension(Stat.File))
+            _Fields.Add(Stat.Percent.ToString("#00.00"))
+            _Fields.Add(FormatSeconds(Runtime, "HH:mm:ss"))
             ' This field is the projected total run time, not the time remaining: 60 s at 25 %
             ' gives 240 s, shown as "00:04:00". With Percent at 0 the value falls outside the date
             ' range and FormatSeconds returns "".
-            _Temp.Add(FormatSeconds(Runtime / Stat.Percent * 100, "HH:mm:ss"))
-            _Temp.Add("")
+            _Fields.Add(FormatSeconds(Runtime / Stat.Percent * 100, "HH:mm:ss"))
+            _Fields.Add("")
             ' ToolBox output is one pipe-separated line starting with "#|". The empty last item
             ' leaves a trailing "|".
-            TextOutput = "#|" & String.Join("|", _Temp.ToArray)
+            TextOutput = "#|" & String.Join("|", _Fields.ToArray)
             Console.WriteLine(TextOutput)
             Exit Sub
         End If

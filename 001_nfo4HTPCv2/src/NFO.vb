@@ -50,8 +50,8 @@ Module NFO
 			xmlDoc.InsertBefore(comment, xmlDoc.DocumentElement)
 		End If
 		' The enum member name becomes the root tag, so renaming a member changes the output.
-		Dim element1 = xmlDoc.CreateElement(Typ.ToString)
-		xmlDoc.AppendChild(element1)
+		Dim Root = xmlDoc.CreateElement(Typ.ToString)
+		xmlDoc.AppendChild(Root)
 
 		Dim Genre As String = ""
 		Select Case Typ
